@@ -116,7 +116,7 @@ Module Module1
                     Interval_s = Integer.Parse(Arg.Substring("Interval:".Length))
 
                 ElseIf Arg.StartsWith("LogFolder:", StringComparison.CurrentCultureIgnoreCase) Then
-                    hLogging.Setup(True, True, True, Arg.Substring("LogFolder:".Length, 1), "PrintlogToDB")
+                    hLogging.Setup(True, True, True, Arg.Substring("LogFolder:".Length), "PrintlogToDB")
 
                 Else
                     hLogging.Log("::ERROR:: Unknown argument.", Arg, "", "", "", "")
