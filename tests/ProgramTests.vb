@@ -78,8 +78,9 @@ Public Class ProgramTests
     <Fact>
     Public Sub PollingStoresPrintedJobsOnceEach()
         DB.NonQueryDB(IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "PrintLog.sqlite.sql")))
-        Dim First As String = PrintEvent(307, 10, " Report.docx" & vbTab, "alice", "Laser1", "2048", "3")
-        WriteLog("srv1", First, PrintEvent(805, 11, "x", "x", "x", "1", "1"), PrintEvent(307, 12, "Notes.txt", "bob", "Laser2", "100", "1"))
+        Dim Srv1 As New List(Of String) From {PrintEvent(307, 10, " Report.docx" & vbTab, "alice", "Laser1", "2048", "3"),
+            PrintEvent(805, 11, "x", "x", "x", "1", "1"), PrintEvent(307, 12, "Notes.txt", "bob", "Laser2", "100", "1")}
+        WriteLog("srv1", Srv1.ToArray())
         WriteLog("srv2", PrintEvent(842, 5, "x", "x", "x", "1", "1"), PrintEvent(307, 6, "Plan.pdf", "carol", "Laser3", "7", "2"))
         Dim Args As String() = {"ConnectionString:" & DB.ConnectionString, "PrintServer:srv1", "PrintServer:srv3", "PrintServer:srv2", "Interval:5"}
 
@@ -91,9 +92,10 @@ Public Class ProgramTests
                          String.Join("|", Row("ServerName"), Row("JobName"), Row("UserName"), Row("PrinterName"), Row("PageCount"), Row("ByteCount"), Row("RecordID")))
             Assert.Equal(New Date(2026, 12, 1, 10, 10, 0, DateTimeKind.Utc).ToLocalTime(), CDate(Row("TimeStamp")))
             Assert.Equal({"srv1", "srv2"}, Rows().Skip(1).Select(Function(R) R("ServerName").ToString))
-            Assert.Contains("::ERROR:: Work. srv3", OutputText())
+            WaitFor(Function() OutputText().Contains("::ERROR:: Work. srv3"))
 
-            WriteLog("srv1", First, PrintEvent(805, 11, "x", "x", "x", "1", "1"), PrintEvent(307, 12, "Notes.txt", "bob", "Laser2", "100", "1"), PrintEvent(307, 13, "New.pdf", "dave", "Laser1", "5", "1"))
+            Srv1.Add(PrintEvent(307, 13, "New.pdf", "dave", "Laser1", "5", "1"))
+            WriteLog("srv1", Srv1.ToArray())
             WaitFor(Function() Rows().Count = 4)
             Assert.Equal({10L, 12L, 13L, 6L}, Rows().Select(Function(R) CLng(R("RecordID"))))
         Finally
