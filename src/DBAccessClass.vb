@@ -107,7 +107,8 @@ Public Class DBAccessClass
             hCON.Open()
         End If
 
-        For Each DBRecord As Data.Common.DbDataRecord In SQLCOM.ExecuteReader
+        Dim DBReader As Data.Common.DbDataReader = SQLCOM.ExecuteReader
+        For Each DBRecord As Data.Common.DbDataRecord In DBReader
 
             Dim ColDict As New Dictionary(Of String, Object)
 
@@ -130,6 +131,8 @@ Public Class DBAccessClass
             Next
             cOUTPUT.Add(ColDict)
         Next
+        ' Closing the reader lets a kept connection run the next command.
+        DBReader.Close()
         Return cOUTPUT
     End Function
 

@@ -1,13 +1,16 @@
 ' Stand-in for System.Data.SqlClient, as there is no SQL Server here: it hands on to
 ' Microsoft.Data.Sqlite. The connection string's Data Source names the SQLite database file; other
 ' SQL Server keys are ignored. On opening, the same file is attached as schema dbo, so that names
-' such as [dbo].[PrintLog] resolve.
+' such as [dbo].[PrintLog] resolve. As on SQL Server without MultipleActiveResultSets, no command
+' runs on a connection while a reader of it is open.
 Imports Microsoft.Data.Sqlite
 
 Namespace System.Data.SqlClient
 
     Public Class SqlConnection
         Inherits SqliteConnection
+
+        Friend OpenReader As SqliteDataReader
 
         Public Sub New(ConnectionString As String)
             ' Without pooling, each Open starts a new SQLite connection, so dbo is attached once.
@@ -32,6 +35,15 @@ Namespace System.Data.SqlClient
         Public Sub New(CommandText As String, Connection As SqlConnection)
             MyBase.New(CommandText, Connection)
         End Sub
+
+        Public Overrides Function ExecuteReader(Behavior As CommandBehavior) As SqliteDataReader
+            Dim Connection As SqlConnection = CType(MyBase.Connection, SqlConnection)
+            If Connection.OpenReader IsNot Nothing AndAlso Not Connection.OpenReader.IsClosed Then
+                Throw New InvalidOperationException("A reader is still open on this connection; close it first.")
+            End If
+            Connection.OpenReader = MyBase.ExecuteReader(Behavior)
+            Return Connection.OpenReader
+        End Function
     End Class
 
 End Namespace

@@ -141,6 +141,7 @@ Public Class ProgramTests
         Assert.Equal({"Name"}, Rows(0).Keys)
         Assert.Equal({"Name", "Note"}, Rows(1).Keys)
         Assert.Equal(DBNull.Value, Kept.QueryDB("SELECT Note FROM T WHERE Name = @Name", "", Nothing, True)(0)("Note"))
+        Assert.Equal(1, Kept.NonQueryDB("DELETE FROM T WHERE Name = @Name"))
         Kept.CloseCON()
         Assert.ThrowsAny(Of Exception)(Function() Kept.QueryDB("SELECT Name FROM T"))
     End Sub
