@@ -216,7 +216,7 @@ Module Module1
                 ELO.Session = New EventLogSession(PrintServer.Name)
             End If
 
-            Using ELR As New EventLogReader(ELO)
+            Using ELS As EventLogSession = ELO.Session, ELR As New EventLogReader(ELO)
                 ' Without a bookmark, the whole retained log is read. With one, the offset of 1
                 ' starts at the event after the bookmarked one, so no event is read twice within
                 ' one run.

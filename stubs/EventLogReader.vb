@@ -18,6 +18,8 @@ Namespace System.Diagnostics.Eventing.Reader
     End Enum
 
     Public Class EventLogSession
+        Implements IDisposable
+
         Friend ReadOnly Server As String
         Private ReadOnly Domain As String
         Private ReadOnly User As String
@@ -32,6 +34,9 @@ Namespace System.Diagnostics.Eventing.Reader
             Me.Domain = Domain
             Me.User = User
             Me.Password = Password
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
