@@ -101,10 +101,9 @@ Module Module1
                 ElseIf Arg.StartsWith("UserPassword:", StringComparison.CurrentCultureIgnoreCase) Then
                     ' The value is copied into the SecureString one char at a time, because a
                     ' SecureString only accepts appended characters.
-                    Dim SumbolScrabled As String = Arg.Substring("UserPassword:".Length).Trim()
-                    For n As Integer = 0 To SumbolScrabled.Length - 1
-                        Dim symbol As Char = SumbolScrabled(n)
-                        UserPassword.AppendChar(symbol)
+                    Dim PasswordText As String = Arg.Substring("UserPassword:".Length).Trim()
+                    For n As Integer = 0 To PasswordText.Length - 1
+                        UserPassword.AppendChar(PasswordText(n))
                     Next
 
                 ElseIf Arg.StartsWith("PrintServer", StringComparison.CurrentCultureIgnoreCase) Then
