@@ -2,7 +2,7 @@
 ' log of a server is read from the file <server>.xml in the folder that the environment variable
 ' EVENTLOG_DIR names (else the current folder), in the shape that Windows exports an event log:
 ' <Events><Event><System>...</System><UserData><DocumentPrinted><Param1>...</Param1>...
-' Namespaces are ignored. Sign-in is not rebuilt: credentials are accepted and kept, nothing more.
+' Namespaces are ignored. Sign-in is not rebuilt: credentials are accepted and not used.
 Imports System.Xml
 Imports System.Xml.Linq
 Imports System.Xml.XPath
@@ -21,9 +21,6 @@ Namespace System.Diagnostics.Eventing.Reader
         Implements IDisposable
 
         Friend ReadOnly Server As String
-        Private ReadOnly Domain As String
-        Private ReadOnly User As String
-        Private ReadOnly Password As Security.SecureString
 
         Public Sub New(Server As String)
             Me.Server = Server
@@ -31,9 +28,6 @@ Namespace System.Diagnostics.Eventing.Reader
 
         Public Sub New(Server As String, Domain As String, User As String, Password As Security.SecureString, LogOnType As SessionAuthentication)
             Me.Server = Server
-            Me.Domain = Domain
-            Me.User = User
-            Me.Password = Password
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
